@@ -202,7 +202,7 @@ Public Class FRMBUSNET
             Return
         End Try
 
-        strArchivio = CheckBusProfilo(Microsoft.VisualBasic.Command, False)
+        strArchivio = CheckBusProfilo(strParam, False)
 
         DirP = oStd.GetSettingReg("Business", strArchivio, "Dir", "")
 
@@ -363,7 +363,7 @@ Public Class FRMBUSNET
 
             Dim D1 As String
 
-            strArchivio = CheckBusProfilo(Command, bUserXXX)
+            strArchivio = CheckBusProfilo(strParam, bUserXXX)
             D1 = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusAggDir", "")
 
             If D1.Length > 0 Then

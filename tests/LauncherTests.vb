@@ -103,8 +103,8 @@ Public Class LauncherTests
     Public Sub Batch_LogConLaRigaDiComando()
         Imposta("Business", "Dir", Path.Combine(strHome, "manca"))
         Imposta("Prova", "Dir", strDati)
-        Avvia("mario segreta ditta3 Prova /B x")
-        Assert.Contains("riga di comando: mario segreta ditta3 Prova /B x", Attendi(LogBatch(strDati)))
+        Avvia("""Rossi Mario"" segreta ditta3 Prova /B x")
+        Assert.Contains("riga di comando: Rossi*§§§*§§§*Mario segreta ditta3 Prova /B x", Attendi(LogBatch(strDati)))
     End Sub
 
     <Fact>
