@@ -215,7 +215,7 @@ Public Class FRMBUSNET
             DirP = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         End If
 
-        If strParam.ToUpper.IndexOf(" /B ") > -1 Then
+        If (" " & strParam.ToUpper & " ").IndexOf(" /B ") > -1 Then
             bBatch = True
             WriteMsgBoxToLog("Busness NET Avviato con la seguente riga di comando: " & strParam, False)
         End If

@@ -105,6 +105,9 @@ Public Class LauncherTests
         Imposta("Prova", "Dir", strDati)
         Avvia("""Rossi Mario"" segreta ditta3 Prova /B x")
         Assert.Contains("riga di comando: Rossi*§§§*§§§*Mario segreta ditta3 Prova /B x", Attendi(LogBatch(strDati)))
+        Ferma()
+        Avvia("u p ditta3 Prova /B")
+        Assert.Contains("riga di comando: u p ditta3 Prova /B", Attendi(LogBatch(strDati)))
     End Sub
 
     <Fact>
