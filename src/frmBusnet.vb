@@ -13,7 +13,7 @@ Public Class FRMBUSNET
 
 #Region "Definizione variabili per CodeAccessSecurity.bs"
     Private oStd As Object = Nothing
-    Private Declare Function CreateMutex Lib "kernel32" Alias "CreateMutexA" (ByVal lpMutexAttributes As Integer, ByVal bInitialOwner As Integer, ByVal lpName As String) As Integer
+    Private Declare Function CreateMutex Lib "kernel32" Alias "CreateMutexA" (ByRef lpMutexAttributes As SECURITY_ATTRIBUTES, ByVal bInitialOwner As Integer, ByVal lpName As String) As Integer
     Private Declare Function OpenMutex Lib "kernel32" Alias "OpenMutexA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As Integer
     Private Declare Function ReleaseMutex Lib "kernel32" (ByVal hMutex As Integer) As Integer
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
@@ -529,6 +529,7 @@ Public Class FRMBUSNET
         retVal = InitializeSecurityDescriptor(descriptor, SECURITY_DESCRIPTOR_REVISION)
         ErrNum = Err.LastDllError
         If retVal = 0 Then
+            Marshal.FreeCoTaskMem(descriptor)
             NtsMutexCrea = False
             Exit Function
         End If
@@ -536,6 +537,7 @@ Public Class FRMBUSNET
         retVal = SetSecurityDescriptorDacl(descriptor, 1, 0, 0)
         ErrNum = Err.LastDllError
         If retVal = 0 Then
+            Marshal.FreeCoTaskMem(descriptor)
             NtsMutexCrea = False
             Exit Function
         End If
@@ -544,7 +546,7 @@ Public Class FRMBUSNET
         sa.bInheritHandle = 1
         sa.nLength = Len(sa)
 
-        retVal = CreateMutex(VarPtr(sa), 1, "Global\" & strMutexName)
+        retVal = CreateMutex(sa, 1, "Global\" & strMutexName)
 
         ErrNum = Err.LastDllError
         If ErrNum = ERROR_ALREADY_EXISTS Then
@@ -552,8 +554,9 @@ Public Class FRMBUSNET
         End If
 
         glNtsMutexGlobal = retVal
-        retVal = CreateMutex(VarPtr(sa), 0&, strMutexName)
+        retVal = CreateMutex(sa, 0&, strMutexName)
         ErrNum = Err.LastDllError
+        Marshal.FreeCoTaskMem(descriptor)
 
         glNtsMutexLocal = retVal
 
@@ -581,10 +584,12 @@ Public Class FRMBUSNET
     End Function
     Function NtsMutexTrova(ByVal strMutexName As String) As Boolean
 
+        Dim hMutex As Integer
         Try
-            If OpenMutex(MUTEX_ALL_ACCESS, False, strMutexName) Then
-                NtsMutexTrova = True
-            ElseIf OpenMutex(MUTEX_ALL_ACCESS, False, "Global\" & strMutexName) Then
+            hMutex = OpenMutex(MUTEX_ALL_ACCESS, False, strMutexName)
+            If hMutex = 0 Then hMutex = OpenMutex(MUTEX_ALL_ACCESS, False, "Global\" & strMutexName)
+            If hMutex Then
+                CloseHandle(hMutex)
                 NtsMutexTrova = True
             Else
                 NtsMutexTrova = False

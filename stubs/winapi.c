@@ -25,7 +25,7 @@ static int open_lock(const char *name, int flags)
     return open(path, flags | O_CLOEXEC, 0666);
 }
 
-int CreateMutexA(int attributes, int initial_owner, const char *name)
+int CreateMutexA(const void *attributes, int initial_owner, const char *name)
 {
     int fd = open_lock(name, O_RDONLY | O_CREAT);
     if (fd < 0) return 0;
