@@ -22,7 +22,7 @@ Public Class FRMBUSNET
     '  Costanti necessarie per la creazione della Mutex
     Private Declare Function SetSecurityDescriptorDacl Lib "advapi32.dll" (ByVal pSecurityDescriptor As IntPtr, ByVal bDaclPresent As Integer, ByVal pDacl As Byte, ByVal bDaclDefaulted As Integer) As Integer
     Private Declare Function InitializeSecurityDescriptor Lib "advapi32.dll" (ByVal pSecurityDescriptor As IntPtr, ByVal dwRevision As Integer) As Integer
-    Private Declare Function FormatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Int64, ByVal lpSource As Int64, ByVal dwMessageId As Int64, ByVal dwLanguageId As Int64, ByVal lpBuffer As String, ByVal nSize As Int64, ByVal Args As Int64) As Int64
+    Private Declare Function FormatMessage Lib "kernel32" Alias "FormatMessageA" (ByVal dwFlags As Int32, ByVal lpSource As IntPtr, ByVal dwMessageId As Int32, ByVal dwLanguageId As Int32, ByVal lpBuffer As String, ByVal nSize As Int32, ByVal Args As IntPtr) As Int32
     Private Const MAX_PATH As Int64 = 260
     Private Const LB_SETTABSTOPS As Int64 = &H192
 
@@ -52,7 +52,7 @@ Public Class FRMBUSNET
         Dim lpDesktop As String
         <MarshalAs(UnmanagedType.LPTStr)> _
         Dim lpTitle As String
-        Dim dwX As Int64
+        Dim dwX As Int32
         Dim dwY As Int32
         Dim dwXSize As Int32
         Dim dwYSize As Int32
@@ -95,7 +95,7 @@ Public Class FRMBUSNET
         Dim Dacl As ACL
     End Structure
 
-    <DllImport("advapi32.dll", EntryPoint:="CreateProcessWithLogonW")> _
+    <DllImport("advapi32.dll", EntryPoint:="CreateProcessWithLogonW", SetLastError:=True)> _
     Public Shared Function CreateProcessWithLogonW(
           <MarshalAs(UnmanagedType.LPWStr)> ByVal lpUsername As String,
           <MarshalAs(UnmanagedType.LPWStr)> ByVal lpDomain As String,
@@ -406,7 +406,7 @@ Public Class FRMBUSNET
                     sa.lpSecurityDescriptor = IntPtr.Zero
 
                     SI = New STARTUP_INFO
-                    SI.cb = Len(SI)
+                    SI.cb = Marshal.SizeOf(SI)
 
                     If strUser.Trim <> "" Then
 
@@ -423,13 +423,13 @@ Public Class FRMBUSNET
                         Res = CreateProcessWithLogonW(strUser, sAssDiMig, strPwd, LOGON_WITH_PROFILE, Nothing, D1 & "Busagg.exe " & strCommandLine, CREATE_DEFAULT_ERROR_MODE, 0, D1, SI, ProcessInfo)
 
                         If Res = 0 Then
-                            Dim lLastError As Int32 = CType(GetLastError, Int32)
+                            Dim lLastError As Int32 = Err.LastDllError
 
                             Select Case lLastError
                                 Case 1326, 1783
-                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & "dominio, utente o password errati o non impostati (o utente non di tipo administrator). Errore: " & vbCrLf & GetLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
+                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & "dominio, utente o password errati o non impostati (o utente non di tipo administrator). Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                                 Case 2
-                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " programma " & D1 & "Busagg.exe' non trovato. Errore: " & vbCrLf & GetLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
+                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " programma " & D1 & "Busagg.exe' non trovato. Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                                 Case Else
                                     Dim s1 As String = Space(200)
                                     FormatMessage(FORMAT_MESSAGE_FROM_SYSTEM, 0, lLastError, 0, s1, 200, 0)

@@ -59,7 +59,7 @@ int ExtractIconExA(const char *file, int index, int *large, int *small, int coun
     return 0;
 }
 
-long FormatMessageA(long flags, long source, long id, long language, char *buffer, long size, long args)
+int FormatMessageA(int flags, const void *source, int id, int language, char *buffer, int size, void *args)
 {
     return 0;
 }
@@ -102,7 +102,7 @@ int CreateProcessWithLogonW(const uint16_t *user, const uint16_t *domain, const 
     else if (read(report[0], &child_error, sizeof child_error) <= 0) child_error = 0;
     close(report[0]);
     if (child_error) {
-        last_error = child_error == ENOENT ? 2 : child_error;
+        errno = last_error = child_error == ENOENT ? 2 : child_error;
         return 0;
     }
     memset(process_info, 0, sizeof *process_info);
