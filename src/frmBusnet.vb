@@ -163,12 +163,12 @@ Public Class FRMBUSNET
 
     Private Sub fmBusnet_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
         Dim i As Integer
-        Dim bCreato As Boolean
+        Dim bDisableMutex As Boolean
         Dim strArchivio As String = ""
         Dim strPathAgg As String = Application.StartupPath
 
-        Dim asmDatigen As [Assembly]
-        Dim typeClasseDatigen As Type
+        Dim asmStd As [Assembly]
+        Dim typeClasseStd As Type
         Dim t As Type
         Dim mGenerico As [Assembly] = Nothing
 
@@ -189,9 +189,9 @@ Public Class FRMBUSNET
         End If
 
         Try
-            asmDatigen = System.Reflection.Assembly.LoadFrom(strPathAgg & "\BN__STD.DLL")
-            typeClasseDatigen = asmDatigen.GetType("SytaVan.CLN__STD", True, True)
-            oStd = Activator.CreateInstance(typeClasseDatigen)
+            asmStd = System.Reflection.Assembly.LoadFrom(strPathAgg & "\BN__STD.DLL")
+            typeClasseStd = asmStd.GetType("SytaVan.CLN__STD", True, True)
+            oStd = Activator.CreateInstance(typeClasseStd)
         Catch ex As Exception
             If bBatch = False Then
                 MsgBox("Error starting Bus.net: " & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Messaggio di Business NET")
@@ -242,8 +242,8 @@ Public Class FRMBUSNET
         glNtsMutexGlobal = 0
         glNtsMutexLocal = 0
 
-        bCreato = CBool(Val(oStd.GetSettingReg("Business", "Debug", "DisableMutex", "0")) <> 0)
-        If bCreato = False Then
+        bDisableMutex = Val(oStd.GetSettingReg("Business", "Debug", "DisableMutex", "0")) <> 0
+        If bDisableMutex = False Then
             If NtsMutexTrova(bsMTXUtl) Then
                 If bBatch = False Then
                     MsgBox("Il programma BusAdminTools.exe è in esecuzione. Chiuderlo prima di eseguire l'applicazione.", MsgBoxStyle.Exclamation, "Messaggio di Business Net")
@@ -278,7 +278,7 @@ Public Class FRMBUSNET
             bAutoUpdate = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusaggAutoUpdate", "N") <> "N"
 
             If bAutoUpdate = True Then
-                If bCreato = False Then
+                If bDisableMutex = False Then
                     If Not NtsMutexTrova(bsMTXBus) Then
                         If CaricaAgg() = False Then
                             Me.Close()
@@ -293,7 +293,7 @@ Public Class FRMBUSNET
                 End If
             End If
         End If
-        If bCreato = False Then
+        If bDisableMutex = False Then
             NtsMutexCrea(bsMTXBus, False)
         End If
 
