@@ -361,25 +361,25 @@ Public Class FRMBUSNET
         '********** Selezione versione di Business *************
         Try
 
-            Dim D1 As String
+            Dim strBusAggDir As String
 
             strArchivio = CheckBusProfilo(strParam, bUserXXX)
-            D1 = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusAggDir", "")
+            strBusAggDir = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusAggDir", "")
 
-            If D1.Length > 0 Then
-                If D1.Substring(D1.Length - 1) <> "\" Then
-                    D1 = D1 & "\"
+            If strBusAggDir.Length > 0 Then
+                If strBusAggDir.Substring(strBusAggDir.Length - 1) <> "\" Then
+                    strBusAggDir = strBusAggDir & "\"
                 End If
             End If
 
             j = Val(oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "AggNumber", "0"))
             aggnumber = j
 
-            If Not System.IO.File.Exists(D1 & "Aggnumber.txt") Then
-                MsgBox("Non esiste il file '" & D1 & "Aggnumber.txt'," & vbCrLf & "o il Server non è raggiungibile.", MsgBoxStyle.Exclamation)
+            If Not System.IO.File.Exists(strBusAggDir & "Aggnumber.txt") Then
+                MsgBox("Non esiste il file '" & strBusAggDir & "Aggnumber.txt'," & vbCrLf & "o il Server non è raggiungibile.", MsgBoxStyle.Exclamation)
                 Return True
             Else
-                sr = New StreamReader(D1 & "Aggnumber.txt")
+                sr = New StreamReader(strBusAggDir & "Aggnumber.txt")
                 If Not sr.EndOfStream Then
                     aggnumber = Val(sr.ReadLine)
                 End If
@@ -392,8 +392,8 @@ Public Class FRMBUSNET
             strUser = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusAggUser", "")
             strPwd = oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "BusAggPwd", "")
 
-            If Not System.IO.File.Exists(D1 & "Busagg.exe") Then
-                MsgBox("Attenzione: non è possibile avviare la procedura di aggiornamento in quanto non è stato trovato il file '" & D1 & "Busagg.exe'", MsgBoxStyle.Exclamation)
+            If Not System.IO.File.Exists(strBusAggDir & "Busagg.exe") Then
+                MsgBox("Attenzione: non è possibile avviare la procedura di aggiornamento in quanto non è stato trovato il file '" & strBusAggDir & "Busagg.exe'", MsgBoxStyle.Exclamation)
                 Return True
             Else
                 MsgBox("Attenzione: sul server è presente un aggiornamento di Business. Business NET verrà chiuso e verrà avviata la procedura di aggiornamento", MsgBoxStyle.Information)
@@ -420,7 +420,7 @@ Public Class FRMBUSNET
                         End If
 
                         oStd.PwdDeCript(strPwd, strPwd)
-                        Res = CreateProcessWithLogonW(strUser, sAssDiMig, strPwd, LOGON_WITH_PROFILE, Nothing, D1 & "Busagg.exe " & strCommandLine, CREATE_DEFAULT_ERROR_MODE, 0, D1, SI, ProcessInfo)
+                        Res = CreateProcessWithLogonW(strUser, sAssDiMig, strPwd, LOGON_WITH_PROFILE, Nothing, strBusAggDir & "Busagg.exe " & strCommandLine, CREATE_DEFAULT_ERROR_MODE, 0, strBusAggDir, SI, ProcessInfo)
 
                         If Res = 0 Then
                             Dim lLastError As Int32 = Err.LastDllError
@@ -429,7 +429,7 @@ Public Class FRMBUSNET
                                 Case 1326, 1783
                                     MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & "dominio, utente o password errati o non impostati (o utente non di tipo administrator). Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                                 Case 2
-                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " programma " & D1 & "Busagg.exe' non trovato. Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
+                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " programma " & strBusAggDir & "Busagg.exe' non trovato. Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                                 Case Else
                                     Dim s1 As String = Space(200)
                                     FormatMessage(FORMAT_MESSAGE_FROM_SYSTEM, 0, lLastError, 0, s1, 200, 0)
@@ -439,12 +439,12 @@ Public Class FRMBUSNET
                             Return True
                         End If
                     Else
-                        Process.Start(D1 & "Busagg.exe", strCommandLine)
+                        Process.Start(strBusAggDir & "Busagg.exe", strCommandLine)
                     End If
                     Me.Close()
                     Return False
                 Catch ex As Exception
-                    MsgBox("Errore in fase di avvio '" & D1 & "Busagg.exe' per installazione aggiornamenti." & vbCrLf & "Gli aggiornamenti non verranno caricati." & vbCrLf & vbCrLf & vbCrLf & "Errore: " & vbCrLf & ex.ToString)
+                    MsgBox("Errore in fase di avvio '" & strBusAggDir & "Busagg.exe' per installazione aggiornamenti." & vbCrLf & "Gli aggiornamenti non verranno caricati." & vbCrLf & vbCrLf & vbCrLf & "Errore: " & vbCrLf & ex.ToString)
                     Return True
                 End Try
 
