@@ -348,7 +348,7 @@ Public Class FRMBUSNET
         Dim strArchivio As String = ""
 
         Dim i As Integer = 0
-        Dim j As Integer = 0
+        Dim intAggInstallato As Integer = 0
 
         Dim aggnumber As Integer = 0
 
@@ -357,7 +357,7 @@ Public Class FRMBUSNET
         Dim sr As StreamReader
         Dim SI As STARTUP_INFO
 
-        Dim sAssDiMig As String
+        Dim strDominio As String
         '********** Selezione versione di Business *************
         Try
 
@@ -372,8 +372,8 @@ Public Class FRMBUSNET
                 End If
             End If
 
-            j = Val(oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "AggNumber", "0"))
-            aggnumber = j
+            intAggInstallato = Val(oStd.GetSettingReg("BUSINESS", UCase(strArchivio) & "\BUSAGG", "AggNumber", "0"))
+            aggnumber = intAggInstallato
 
             If Not System.IO.File.Exists(strBusAggDir & "Aggnumber.txt") Then
                 MsgBox("Non esiste il file '" & strBusAggDir & "Aggnumber.txt'," & vbCrLf & "o il Server non è raggiungibile.", MsgBoxStyle.Exclamation)
@@ -384,7 +384,7 @@ Public Class FRMBUSNET
                     aggnumber = Val(sr.ReadLine)
                 End If
                 sr.Close()
-                If aggnumber = j Then
+                If aggnumber = intAggInstallato Then
                     Return True
                 End If
             End If
@@ -412,15 +412,14 @@ Public Class FRMBUSNET
 
                         i = strUser.IndexOf("\")
                         If i < 0 Then
-                            sAssDiMig = ""
-                            strUser = strUser
+                            strDominio = ""
                         Else
-                            sAssDiMig = strUser.Substring(0, i)
+                            strDominio = strUser.Substring(0, i)
                             strUser = strUser.Substring(i + 1)
                         End If
 
                         oStd.PwdDeCript(strPwd, strPwd)
-                        Res = CreateProcessWithLogonW(strUser, sAssDiMig, strPwd, LOGON_WITH_PROFILE, Nothing, strBusAggDir & "Busagg.exe " & strCommandLine, CREATE_DEFAULT_ERROR_MODE, 0, strBusAggDir, SI, ProcessInfo)
+                        Res = CreateProcessWithLogonW(strUser, strDominio, strPwd, LOGON_WITH_PROFILE, Nothing, strBusAggDir & "Busagg.exe " & strCommandLine, CREATE_DEFAULT_ERROR_MODE, 0, strBusAggDir, SI, ProcessInfo)
 
                         If Res = 0 Then
                             Dim lLastError As Int32 = Err.LastDllError
@@ -431,10 +430,10 @@ Public Class FRMBUSNET
                                 Case 2
                                     MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " programma " & strBusAggDir & "Busagg.exe' non trovato. Errore: " & vbCrLf & lLastError.ToString, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                                 Case Else
-                                    Dim s1 As String = Space(200)
-                                    FormatMessage(FORMAT_MESSAGE_FROM_SYSTEM, 0, lLastError, 0, s1, 200, 0)
+                                    Dim strMessaggio As String = Space(200)
+                                    FormatMessage(FORMAT_MESSAGE_FROM_SYSTEM, 0, lLastError, 0, strMessaggio, 200, 0)
 
-                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " Errore: " & vbCrLf & lLastError.ToString & " - Messaggio:" & s1.Trim, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
+                                    MsgBox("Errore in fase di avvio di avvio aggiornamenti:" & vbCrLf & " Errore: " & vbCrLf & lLastError.ToString & " - Messaggio:" & strMessaggio.Trim, MsgBoxStyle.Exclamation, "Messaggio di Busagg")
                             End Select
                             Return True
                         End If
