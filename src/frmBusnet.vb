@@ -128,9 +128,6 @@ Public Class FRMBUSNET
         Me.Opacity = 0
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.SizableToolWindow
 
-        Dim icoBusNet As System.Drawing.Icon = Nothing
-        Dim icoAvvio As System.Drawing.Icon = Nothing
-
         Me.Icon = ReturnIcon(Application.ExecutablePath, 0)
 
     End Sub
